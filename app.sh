@@ -12,7 +12,7 @@ stop() {
 }
 
 install() {
-    local packages="mono-devel mono-fastcgi-server4 nginx-light postgresql curl"
+    local packages="mono-devel mono-fastcgi-server4 nginx-light postgresql curl $*"
     if ! dpkg -s $packages >/dev/null 2>&1; then
         apt-get update -qq
         DEBIAN_FRONTEND=noninteractive apt-get install -y -qq $packages >/dev/null
@@ -84,7 +84,7 @@ case "${1:-}" in
         echo "Serving http://127.0.0.1:8080/PreOperativeChecklist.aspx?Tbslno=1001&AdmitDate=16/12/2026%2010:30:00%20AM (Ctrl+C stops)"
         wait "${pids[-1]}";;
     test)
-        install; build; database fresh; site
+        install chromium; build; database fresh; site
         APP_LOG_FILE="$root/src/App_Data/Error.log" dotnet test "$root/tests" -nologo;;
     *)
         echo "usage: ./app.sh start|test" >&2; exit 2;;
