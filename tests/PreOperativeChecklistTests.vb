@@ -8,9 +8,14 @@ Public Class PreOperativeChecklistTests
         _url = Site & "PreOperativeChecklist.aspx?Tbslno=" & tbslno & "&AdmitDate=" & Uri.EscapeDataString(admitDate)
         Dim response As HttpResponseMessage = _client.GetAsync(_url).Result
         If response.RequestMessage.RequestUri.AbsolutePath = "/Login.aspx" Then
-            response = _client.PostAsync(response.RequestMessage.RequestUri, New FormUrlEncodedContent(New Dictionary(Of String, String) From {{"UserCode", "NURSE1"}, {"HoCode", "H01"}})).Result
+            response = SignIn(response.RequestMessage.RequestUri)
         End If
         Return response.Content.ReadAsStringAsync().Result
+    End Function
+
+    ' Posts the stand-in's sign-in form, which sends back to the address it was given.
+    Private Function SignIn(ByVal loginUri As Uri) As HttpResponseMessage
+        Return _client.PostAsync(loginUri, New FormUrlEncodedContent(New Dictionary(Of String, String) From {{"UserCode", "NURSE1"}, {"HoCode", "H01"}})).Result
     End Function
 
     ' Posts the page's hidden fields back with the Save button and the given name, value pairs.
@@ -44,7 +49,7 @@ Public Class PreOperativeChecklistTests
         Dim url As String = Site & "PreOperativeChecklist.aspx?Tbslno=2002&AdmitDate=16%2F12%2F2026%2010%3A30%3A00%20AM"
         Dim response As HttpResponseMessage = _client.GetAsync(url).Result
         Assert.Equal("/Login.aspx", response.RequestMessage.RequestUri.AbsolutePath)
-        response = _client.PostAsync(response.RequestMessage.RequestUri, New FormUrlEncodedContent(New Dictionary(Of String, String) From {{"UserCode", "NURSE1"}, {"HoCode", "H01"}})).Result
+        response = SignIn(response.RequestMessage.RequestUri)
         Assert.Equal(New Uri(url), response.RequestMessage.RequestUri)
         Assert.Contains("tblCheckList", response.Content.ReadAsStringAsync().Result)
     End Sub
