@@ -386,6 +386,8 @@ Public Class Theatre_PreOperativeChecklist
                             Next
                         End If
                     Next
+                End If
+            End If
                     Dim dtOtherList As New DataTable
                     Dim stmt As String = ""
                     stmt = "SELECT distinct CHKLISTGROUPMAPPING.CCN_SLNO"
@@ -563,8 +565,6 @@ Public Class Theatre_PreOperativeChecklist
                             iSecrunningCnt += 1
                         Next
                     End If
-                End If
-            End If
             ViewState("TotalCount") = cbSlCount
             PlaceCheckList.Controls.Add(tblCheckList)
 

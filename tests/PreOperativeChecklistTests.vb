@@ -1,4 +1,6 @@
 ' Runs against the site that ./app.sh test starts on 127.0.0.1:8080, posting the page's form as a browser does.
+' One test at a time, as one of them changes the checklist groups for a while.
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 Public Class PreOperativeChecklistTests
     Private Const Site As String = "http://127.0.0.1:8080/"
     Private ReadOnly _client As New HttpClient(New HttpClientHandler With {.CookieContainer = New CookieContainer})
@@ -34,6 +36,14 @@ Public Class PreOperativeChecklistTests
         Return Regex.IsMatch(html, "id=""" & id & """[^>]*checked")
     End Function
 
+    ' Runs one statement on the database that ./app.sh test loads.
+    Private Shared Sub Psql(ByVal sql As String)
+        Using psqlProcess As Process = Process.Start("psql", {"-q", "-v", "ON_ERROR_STOP=1", "-c", sql, "host=localhost dbname=cas user=cas password=cas"})
+            psqlProcess.WaitForExit()
+            Assert.Equal(0, psqlProcess.ExitCode)
+        End Using
+    End Sub
+
     <Fact>
     Public Sub OpenShowsActiveQuestionsUnderEachGroupThenGeneral()
         Dim html As String = Open(2001)
@@ -42,6 +52,19 @@ Public Class PreOperativeChecklistTests
             Assert.True(html.IndexOf(order(i - 1)) < html.IndexOf(order(i)), order(i - 1) & " before " & order(i))
         Next
         Assert.DoesNotContain("Old consent form", html)
+    End Sub
+
+    <Fact>
+    Public Sub WithNoGroupsGeneralQuestionsShow()
+        Psql("UPDATE CHKLISTGROUP SET CGC_CHECKLISTID = 'NONE'")
+        Try
+            Dim html As String = Open(2009)
+            Assert.DoesNotContain("Patient identification", html)
+            Assert.Contains("General", html)
+            Assert.Contains("Jewellery", html)
+        Finally
+            Psql("UPDATE CHKLISTGROUP SET CGC_CHECKLISTID = 'PREOPCHK'")
+        End Try
     End Sub
 
     <Fact>
