@@ -26,21 +26,6 @@ Public Class Theatre_PreOperativeChecklist
     Private _genFun As New GenFunction
 #End Region
 
-#Region "Properties"
-
-    Protected Overloads ReadOnly Property Profile() As System.Web.Profile.DefaultProfile
-        Get
-            Return CType(Context.Profile, System.Web.Profile.DefaultProfile)
-        End Get
-    End Property
-
-    Protected Overloads ReadOnly Property ApplicationInstance() As ASP.global_asax
-        Get
-            Return CType(Context.ApplicationInstance, ASP.global_asax)
-        End Get
-    End Property
-#End Region
-
 #Region "Page Events"
     Protected Sub Page_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
         _genFun.CheckSession()
