@@ -36,32 +36,23 @@ Public Class Theatre_PreOperativeChecklist
             Dim objTheaterBLL As New TheaterBLL
             Dim PreOpListDTOList As New List(Of PreOperativeCheckListDTO)
             Dim dtGrpList As DataTable
-            Dim dblTotalCount As Double = Val(ViewState("TotalCount"))
             Dim cbSlCount As Integer = 0
             Dim bRet As Boolean
             Dim iCtrlCount As Integer = PlaceCheckList.Controls.Count
             If iCtrlCount > 0 Then
-                Dim tblCheckList As New Table
-                tblCheckList = DirectCast(PlaceCheckList.FindControl("tblCheckList"), Table)
+                Dim tblCheckList As Table = DirectCast(PlaceCheckList.FindControl("tblCheckList"), Table)
                 Dim dtOther As DataTable
-                dtGrpList = New DataTable
                 dtGrpList = DirectCast(ViewState("Group"), DataTable)
                 If Not IsNothing(dtGrpList) Then
                     If dtGrpList.Rows.Count > 0 Then
                         For cbSlCount = 0 To dtGrpList.Rows.Count - 1
 
-                            Dim dtView As New DataTable
-                            dtView = objTheaterBLL.GetCheckList("TH", Request("Tbslno"), "PREOPCHK", " and COMMONCHECKLIST.CCN_SLNO in(select CHKLISTGROUPMAPPING.CCN_SLNO from CHKLISTGROUPMAPPING where CG_CODE='" & dtGrpList.Rows(cbSlCount).Item("CG_CODE").ToString.Replace("'", "''") & "')  ")
+                            Dim dtView As DataTable = objTheaterBLL.GetCheckList("TH", Request("Tbslno"), "PREOPCHK", " and COMMONCHECKLIST.CCN_SLNO in(select CHKLISTGROUPMAPPING.CCN_SLNO from CHKLISTGROUPMAPPING where CG_CODE='" & dtGrpList.Rows(cbSlCount).Item("CG_CODE").ToString.Replace("'", "''") & "')  ")
                             If Not IsNothing(dtView) Then
-                                Dim iIndex As Integer
-                                For sKey As Integer = 0 To dtView.Rows.Count - 1
-                                    Dim chkCtrl As New HtmlControls.HtmlInputCheckBox
-                                    Dim chkYNQtn As New HtmlControls.HtmlInputCheckBox
-                                    Dim chkhidYNQtn As New HtmlControls.HtmlInputHidden
-                                    iIndex = sKey
-                                    chkCtrl = DirectCast(tblCheckList.FindControl("chkYesQuest_" & cbSlCount & "_" & iIndex), HtmlInputCheckBox)
-                                    chkYNQtn = DirectCast(tblCheckList.FindControl("chkNoQuest_" & cbSlCount & "_" & iIndex), HtmlInputCheckBox)
-                                    chkhidYNQtn = DirectCast(tblCheckList.FindControl("hidPreAnswer_" & cbSlCount & "_" & iIndex), HtmlInputHidden)
+                                For iIndex As Integer = 0 To dtView.Rows.Count - 1
+                                    Dim chkCtrl As HtmlInputCheckBox = DirectCast(tblCheckList.FindControl("chkYesQuest_" & cbSlCount & "_" & iIndex), HtmlInputCheckBox)
+                                    Dim chkYNQtn As HtmlInputCheckBox = DirectCast(tblCheckList.FindControl("chkNoQuest_" & cbSlCount & "_" & iIndex), HtmlInputCheckBox)
+                                    Dim chkhidYNQtn As HtmlInputHidden = DirectCast(tblCheckList.FindControl("hidPreAnswer_" & cbSlCount & "_" & iIndex), HtmlInputHidden)
                                     If chkCtrl.Checked = True Or chkYNQtn.Checked = True Or chkhidYNQtn.Value.Trim.Length > 0 Then
                                         Dim preOpListDTO As New PreOperativeCheckListDTO
                                         With preOpListDTO
@@ -90,16 +81,12 @@ Public Class Theatre_PreOperativeChecklist
                         Next
                     End If
                 End If
-                dtOther = New DataTable
                 dtOther = DirectCast(ViewState("otherCheckList"), DataTable)
                 If dtOther.Rows.Count > 0 Then
                     For sKey As Integer = 0 To dtOther.Rows.Count - 1
-                        Dim chkCtrl As New HtmlControls.HtmlInputCheckBox
-                        Dim chkYNQtn As New HtmlControls.HtmlInputCheckBox
-                        Dim chkhidYNQtn As New HtmlControls.HtmlInputHidden
-                        chkCtrl = DirectCast(tblCheckList.FindControl("chkYesQuest_" & cbSlCount & "_" & sKey), HtmlInputCheckBox)
-                        chkYNQtn = DirectCast(tblCheckList.FindControl("chkNoQuest_" & cbSlCount & "_" & sKey), HtmlInputCheckBox)
-                        chkhidYNQtn = DirectCast(tblCheckList.FindControl("hidPreAnswer_" & cbSlCount & "_" & sKey), HtmlInputHidden)
+                        Dim chkCtrl As HtmlInputCheckBox = DirectCast(tblCheckList.FindControl("chkYesQuest_" & cbSlCount & "_" & sKey), HtmlInputCheckBox)
+                        Dim chkYNQtn As HtmlInputCheckBox = DirectCast(tblCheckList.FindControl("chkNoQuest_" & cbSlCount & "_" & sKey), HtmlInputCheckBox)
+                        Dim chkhidYNQtn As HtmlInputHidden = DirectCast(tblCheckList.FindControl("hidPreAnswer_" & cbSlCount & "_" & sKey), HtmlInputHidden)
                         If chkCtrl.Checked = True Or chkYNQtn.Checked = True Or chkhidYNQtn.Value.Trim.Length > 0 Then
                             Dim preOpListDTO As New PreOperativeCheckListDTO
                             With preOpListDTO
@@ -130,7 +117,6 @@ Public Class Theatre_PreOperativeChecklist
                 Exit Sub
             End If
             If PreOpListDTOList.Count > 0 Then
-                bRet = False
                 bRet = objTheaterBLL.SavePreOperativeCheckList(PreOpListDTOList)
                 If bRet = True Then
                     _genFun.RunScript(Me, "ShowError('Info','Data saved ');", True)
@@ -196,7 +182,6 @@ Public Class Theatre_PreOperativeChecklist
             YNCell_Nocmnts.Text = "<b></b>"
             tblHeadRowMain.Controls.Add(YNCell_Nocmnts)
             tblCheckList.Controls.Add(tblHeadRowMain)
-            dtGrpList = New DataTable
             dtGrpList = objTheaterBLL.GetCheckListGroup("TH", "PREOPCHK", "")
             ViewState("Group") = dtGrpList
             If Not IsNothing(dtGrpList) Then
@@ -213,8 +198,7 @@ Public Class Theatre_PreOperativeChecklist
                         rowGroupDesc.Controls.Add(cellGroupDesc)
                         tblCheckList.Controls.Add(rowGroupDesc)
 
-                        Dim dtView As New DataTable
-                        dtView = objTheaterBLL.GetCheckList("TH", Request("Tbslno"), "PREOPCHK", " and COMMONCHECKLIST.CCN_SLNO in(select CHKLISTGROUPMAPPING.CCN_SLNO from CHKLISTGROUPMAPPING where CG_CODE='" & dtGrpList.Rows(cbSlCount).Item("CG_CODE").ToString.Replace("'", "''") & "')  ")
+                        Dim dtView As DataTable = objTheaterBLL.GetCheckList("TH", Request("Tbslno"), "PREOPCHK", " and COMMONCHECKLIST.CCN_SLNO in(select CHKLISTGROUPMAPPING.CCN_SLNO from CHKLISTGROUPMAPPING where CG_CODE='" & dtGrpList.Rows(cbSlCount).Item("CG_CODE").ToString.Replace("'", "''") & "')  ")
                         If Not IsNothing(dtView) Then
                             Dim cbSecItmCount As Integer
                             cbSecItmCount = 0
@@ -373,9 +357,8 @@ Public Class Theatre_PreOperativeChecklist
                     Next
                 End If
             End If
-                    Dim dtOtherList As New DataTable
-                    Dim stmt As String = ""
-                    stmt = "SELECT distinct CHKLISTGROUPMAPPING.CCN_SLNO"
+                    Dim dtOtherList As DataTable
+                    Dim stmt As String = "SELECT distinct CHKLISTGROUPMAPPING.CCN_SLNO"
                     stmt += "                FROM CHKLISTGROUPMAPPING, COMMONCHECKLIST "
                     stmt += "                WHERE CHKLISTGROUPMAPPING.CCN_SLNO = COMMONCHECKLIST.CCN_SLNO "
                     stmt += "   AND COMMONCHECKLIST.CCC_CHECKLISTID = 'PREOPCHK'"
@@ -391,9 +374,7 @@ Public Class Theatre_PreOperativeChecklist
                         cellGroupDesc.Style.Add("font-size", "12px")
                         cellGroupDesc.Style.Add("text-align", "left")
                         cellGroupDesc.Style.Add("background-color", "#CBC2C2")
-                        Dim strGrpDesc As String
-                        strGrpDesc = "<b>General</b>"
-                        cellGroupDesc.Text = strGrpDesc.Trim
+                        cellGroupDesc.Text = "<b>General</b>"
                         rowGroupDesc.Controls.Add(cellGroupDesc)
                         tblCheckList.Controls.Add(rowGroupDesc)
 
