@@ -50,23 +50,23 @@ Public Class Theatre_PreOperativeChecklist
                             Dim dtView As DataTable = objTheaterBLL.GetCheckList("TH", Request("Tbslno"), "PREOPCHK", " and COMMONCHECKLIST.CCN_SLNO in(select CHKLISTGROUPMAPPING.CCN_SLNO from CHKLISTGROUPMAPPING where CG_CODE='" & dtGrpList.Rows(cbSlCount).Item("CG_CODE").ToString.Replace("'", "''") & "')  ")
                             If Not IsNothing(dtView) Then
                                 For iIndex As Integer = 0 To dtView.Rows.Count - 1
-                                    Dim chkCtrl As HtmlInputCheckBox = DirectCast(tblCheckList.FindControl("chkYesQuest_" & cbSlCount & "_" & iIndex), HtmlInputCheckBox)
-                                    Dim chkYNQtn As HtmlInputCheckBox = DirectCast(tblCheckList.FindControl("chkNoQuest_" & cbSlCount & "_" & iIndex), HtmlInputCheckBox)
-                                    Dim chkhidYNQtn As HtmlInputHidden = DirectCast(tblCheckList.FindControl("hidPreAnswer_" & cbSlCount & "_" & iIndex), HtmlInputHidden)
-                                    If chkCtrl.Checked = True Or chkYNQtn.Checked = True Or chkhidYNQtn.Value.Trim.Length > 0 Then
+                                    Dim chkYes As HtmlInputCheckBox = DirectCast(tblCheckList.FindControl("chkYesQuest_" & cbSlCount & "_" & iIndex), HtmlInputCheckBox)
+                                    Dim chkNo As HtmlInputCheckBox = DirectCast(tblCheckList.FindControl("chkNoQuest_" & cbSlCount & "_" & iIndex), HtmlInputCheckBox)
+                                    Dim hidPreAnswer As HtmlInputHidden = DirectCast(tblCheckList.FindControl("hidPreAnswer_" & cbSlCount & "_" & iIndex), HtmlInputHidden)
+                                    If chkYes.Checked = True Or chkNo.Checked = True Or hidPreAnswer.Value.Trim.Length > 0 Then
                                         Dim preOpListDTO As New PreOperativeCheckListDTO
                                         With preOpListDTO
                                             .UserCode = CStr(Session("UserCode"))
                                             .MultiHospitalCode = CStr(Session("HoCode"))
-                                            .TaterBookSlno = Request("Tbslno")
+                                            .TheaterBookSlno = Request("Tbslno")
                                             If Not _genFun.ConvertToDate(Request("AdmitDate").Trim(), .BookDate, "dd/MM/yyyy hh:mm:ss tt") Then
                                                 Throw New Exception("Invalid Book Date")
                                             End If
 
-                                            If chkCtrl.Checked = True Then
+                                            If chkYes.Checked = True Then
                                                 .Answer = "Y"c
                                                 .YesAnswer = (DirectCast(tblCheckList.FindControl("txtYesAnswer_" & cbSlCount & "_" & iIndex), HtmlControls.HtmlTextArea).Value).Trim
-                                            ElseIf chkYNQtn.Checked = True Then
+                                            ElseIf chkNo.Checked = True Then
                                                 .Answer = "N"c
                                                 .NoAnswer = (DirectCast(tblCheckList.FindControl("txtNoAnswer_" & cbSlCount & "_" & iIndex), HtmlControls.HtmlTextArea).Value).Trim
 
@@ -83,29 +83,29 @@ Public Class Theatre_PreOperativeChecklist
                 End If
                 dtOther = DirectCast(ViewState("otherCheckList"), DataTable)
                 If dtOther.Rows.Count > 0 Then
-                    For sKey As Integer = 0 To dtOther.Rows.Count - 1
-                        Dim chkCtrl As HtmlInputCheckBox = DirectCast(tblCheckList.FindControl("chkYesQuest_" & cbSlCount & "_" & sKey), HtmlInputCheckBox)
-                        Dim chkYNQtn As HtmlInputCheckBox = DirectCast(tblCheckList.FindControl("chkNoQuest_" & cbSlCount & "_" & sKey), HtmlInputCheckBox)
-                        Dim chkhidYNQtn As HtmlInputHidden = DirectCast(tblCheckList.FindControl("hidPreAnswer_" & cbSlCount & "_" & sKey), HtmlInputHidden)
-                        If chkCtrl.Checked = True Or chkYNQtn.Checked = True Or chkhidYNQtn.Value.Trim.Length > 0 Then
+                    For iIndex As Integer = 0 To dtOther.Rows.Count - 1
+                        Dim chkYes As HtmlInputCheckBox = DirectCast(tblCheckList.FindControl("chkYesQuest_" & cbSlCount & "_" & iIndex), HtmlInputCheckBox)
+                        Dim chkNo As HtmlInputCheckBox = DirectCast(tblCheckList.FindControl("chkNoQuest_" & cbSlCount & "_" & iIndex), HtmlInputCheckBox)
+                        Dim hidPreAnswer As HtmlInputHidden = DirectCast(tblCheckList.FindControl("hidPreAnswer_" & cbSlCount & "_" & iIndex), HtmlInputHidden)
+                        If chkYes.Checked = True Or chkNo.Checked = True Or hidPreAnswer.Value.Trim.Length > 0 Then
                             Dim preOpListDTO As New PreOperativeCheckListDTO
                             With preOpListDTO
                                 .UserCode = CStr(Session("UserCode"))
                                 .MultiHospitalCode = CStr(Session("HoCode"))
-                                .TaterBookSlno = Request("Tbslno")
+                                .TheaterBookSlno = Request("Tbslno")
                                 If Not _genFun.ConvertToDate(Request("AdmitDate").Trim(), .BookDate, "dd/MM/yyyy hh:mm:ss tt") Then
                                     Throw New Exception("Invalid Book Date")
                                 End If
 
-                                If chkCtrl.Checked = True Then
+                                If chkYes.Checked = True Then
                                     .Answer = "Y"c
-                                    .YesAnswer = (DirectCast(tblCheckList.FindControl("txtYesAnswer_" & cbSlCount & "_" & sKey), HtmlControls.HtmlTextArea).Value).Trim
-                                ElseIf chkYNQtn.Checked = True Then
+                                    .YesAnswer = (DirectCast(tblCheckList.FindControl("txtYesAnswer_" & cbSlCount & "_" & iIndex), HtmlControls.HtmlTextArea).Value).Trim
+                                ElseIf chkNo.Checked = True Then
                                     .Answer = "N"c
-                                    .NoAnswer = (DirectCast(tblCheckList.FindControl("txtNoAnswer_" & cbSlCount & "_" & sKey), HtmlControls.HtmlTextArea).Value).Trim
+                                    .NoAnswer = (DirectCast(tblCheckList.FindControl("txtNoAnswer_" & cbSlCount & "_" & iIndex), HtmlControls.HtmlTextArea).Value).Trim
 
                                 End If
-                                .QuestSlno = (DirectCast(tblCheckList.FindControl("hidQuestSlno_" & cbSlCount & "_" & sKey), HtmlControls.HtmlInputHidden).Value).Trim
+                                .QuestSlno = (DirectCast(tblCheckList.FindControl("hidQuestSlno_" & cbSlCount & "_" & iIndex), HtmlControls.HtmlInputHidden).Value).Trim
                                 .CheckListtype = "PREOPCHK"
                             End With
                             PreOpListDTOList.Add(preOpListDTO)

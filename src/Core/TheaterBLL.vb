@@ -24,7 +24,7 @@ Namespace Cylaza.Sysatro.CAS.Core
                             Using cmd As New NpgsqlCommand("DELETE FROM THEATREBOOKCHECKLIST WHERE TBC_TBSLNO = @tbslno AND TBC_CCN_SLNO = @quest AND TBC_CHECKLISTTYPE = @type;" &
                                                            " INSERT INTO THEATREBOOKCHECKLIST (TBC_TBSLNO, TBC_CCN_SLNO, TBC_CHECKLISTTYPE, TBC_ANSWER, TBC_YESANS, TBC_NOANS, TBC_BOOKDATE, TBC_USERCODE, TBC_HOCODE)" &
                                                            " VALUES (@tbslno, @quest, @type, @answer, @yes, @no, @bookdate, @user, @hocode)", conn, trans)
-                                cmd.Parameters.AddWithValue("tbslno", preOp.TaterBookSlno)
+                                cmd.Parameters.AddWithValue("tbslno", preOp.TheaterBookSlno)
                                 cmd.Parameters.AddWithValue("quest", preOp.QuestSlno)
                                 cmd.Parameters.AddWithValue("type", preOp.CheckListtype)
                                 cmd.Parameters.AddWithValue("answer", If(preOp.Answer = Nothing, DBNull.Value, CObj(preOp.Answer.ToString)))

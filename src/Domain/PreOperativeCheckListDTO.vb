@@ -2,7 +2,7 @@ Namespace Cylaza.Sysatro.CAS.Domain
     Public Class PreOperativeCheckListDTO
         Public Property UserCode As String
         Public Property MultiHospitalCode As String
-        Public Property TaterBookSlno As Long
+        Public Property TheaterBookSlno As Long
         Public Property BookDate As Date
         Public Property Answer As Char
         Public Property YesAnswer As String
